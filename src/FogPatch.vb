@@ -1,0 +1,3 @@
+Public Class FogPatch
+
+End Class

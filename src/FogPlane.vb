@@ -1,0 +1,3 @@
+Public Class FogPlane
+
+End Class

@@ -1,0 +1,5 @@
+Public Class Weather
+
+
+
+End Class
