@@ -96,9 +96,30 @@ Public Structure MeshHeader
         End If
         br.BaseStream.Position = RawHeaderOffset
         Raw = ReadBlock(br, RawBlockSize)
-        Dim writer As New IO.BinaryWriter(New IO.FileStream("C:\" & Map.MapName & ".meta", IO.FileMode.Create))
-        writer.Write(Raw)
-        writer.Close()
+    End Sub
+
+    ''' <summary>
+    ''' Block 0 holds the sub-mesh table, block 1 the triangle-list indices (shorts), block 2 the
+    ''' vertex positions (three singles each) and block 3 their texture coordinates (two singles).
+    ''' </summary>
+    Public Sub InitDX(ByVal Device As Microsoft.DirectX.Direct3D.Device)
+        If InfoBlockCount > 3 Then
+            Dim IndexReader As New IO.BinaryReader(New IO.MemoryStream(InfoBlocks(1).Bytes))
+            For i As Integer = 0 To Indices.Length - 1
+                Indices(i) = IndexReader.ReadInt16
+            Next
+            Dim PositionReader As New IO.BinaryReader(New IO.MemoryStream(InfoBlocks(2).Bytes))
+            Dim TextureReader As New IO.BinaryReader(New IO.MemoryStream(InfoBlocks(3).Bytes))
+            For i As Integer = 0 To Vertices.Length - 1
+                Vertices(i) = New Microsoft.DirectX.Direct3D.CustomVertex.PositionTextured(PositionReader.ReadSingle, PositionReader.ReadSingle, PositionReader.ReadSingle, TextureReader.ReadSingle, TextureReader.ReadSingle)
+            Next
+        End If
+        VertexBuffer = New Microsoft.DirectX.Direct3D.VertexBuffer(GetType(Microsoft.DirectX.Direct3D.CustomVertex.PositionTextured), Vertices.Length, Device, Microsoft.DirectX.Direct3D.Usage.WriteOnly, Microsoft.DirectX.Direct3D.CustomVertex.PositionTextured.Format, Microsoft.DirectX.Direct3D.Pool.Default)
+        AddHandler VertexBuffer.Created, AddressOf CreateVB
+        CreateVB(VertexBuffer, Nothing)
+        IndexBuffer = New Microsoft.DirectX.Direct3D.IndexBuffer(GetType(Short), Indices.Length, Device, Microsoft.DirectX.Direct3D.Usage.WriteOnly, Microsoft.DirectX.Direct3D.Pool.Default)
+        AddHandler IndexBuffer.Created, AddressOf CreateIB
+        CreateIB(IndexBuffer, Nothing)
     End Sub
 
     Private Shared Function ReadBlock(ByVal br As IO.BinaryReader, ByVal count As Integer) As Byte()

@@ -52,9 +52,9 @@ Public Class Sky
             FogOpaqueDistance = BR.ReadSingle()     '4 - Opaque Distance
             FogMaxDensity = BR.ReadSingle()         '4 - Max Density
             BR.BaseStream.Seek(8, IO.SeekOrigin.Current)
-            AmbientColor = Drawing.Color.FromArgb(255, 255 * CInt(BR.ReadSingle()), 255 * CInt(BR.ReadSingle()), 255 * CInt(BR.ReadSingle())) '3 - Red/Green/Blue
+            AmbientColor = Drawing.Color.FromArgb(255, CInt(255 * BR.ReadSingle()), CInt(255 * BR.ReadSingle()), CInt(255 * BR.ReadSingle())) '3 - Red/Green/Blue
             FogStartDistance = BR.ReadSingle()  '4 - Start Distance
-            FogColor = Drawing.Color.FromArgb(255, 255 * CInt(BR.ReadSingle()), 255 * CInt(BR.ReadSingle()), 255 * CInt(BR.ReadSingle())) '3 - Red/Green/Blue
+            FogColor = Drawing.Color.FromArgb(255, CInt(255 * BR.ReadSingle()), CInt(255 * BR.ReadSingle()), CInt(255 * BR.ReadSingle())) '3 - Red/Green/Blue
         End Sub
 
     End Structure

@@ -33,6 +33,7 @@ Public Class XapienRasterizer
     Public SoundBuffer As Microsoft.DirectX.DirectSound.Buffer
     Private LastMousePos As Globals.Verts
     Public SkyModel As Model
+    Private SkyFog As Sky
     Public Model As Model
     Public Rendering As Boolean = False
     Public Scenario As Tags.Scnr
@@ -62,6 +63,20 @@ Public Class XapienRasterizer
                     Scenario = New Tags.Scnr(i, Device)
                     Scenario.GetHierarchy(Globals.bspMain.trvHierarchy)
                     BspIndex = 0
+                    ' The first entry of the scenario's sky list (+8) names its sky, whose ID is at +4.
+                    Globals.Map.BR.BaseStream.Seek(Globals.Map.Tags(i).MetaOffset + 8, IO.SeekOrigin.Begin)
+                    SkyFog = Nothing
+                    SkyModel = Nothing
+                    If Globals.Map.BR.ReadInt32 > 0 Then
+                        Globals.Map.BR.BaseStream.Seek(Globals.Map.BR.ReadInt32 - Globals.Map.MapMagic + 4, IO.SeekOrigin.Begin)
+                        Dim SkyTag As Integer = Globals.Map.LocateByID(Globals.Map.BR.ReadInt32)
+                        If SkyTag >= 0 Then
+                            SkyFog = New Sky
+                            SkyFog.Load(Globals.Map, SkyTag)
+                            Dim SkyTags As New Tags.Sky(SkyTag)
+                            If Not SkyTags.Model Is Nothing Then SkyModel = SkyTags.Model.Mesh
+                        End If
+                    End If
             End Select
         Next
     End Sub
@@ -138,6 +153,11 @@ Public Class XapienRasterizer
                 ' This is copied to Globals on every frame before Scenario.Render, so a fill mode
                 ' set in the console shows on the next frame.
                 Globals.FillMode = Me.FillMode
+                Device.RenderState.FogEnable = False
+                If RenderSky And Not SkyFog Is Nothing Then
+                    SkyFog.Render(Device)
+                    If Not SkyModel Is Nothing AndAlso SkyModel.Local Then SkyModel.Render(Device, XapienC.Model.LOD_Class.SuperHigh, False)
+                End If
                 Scenario.Render(BspIndex, 0)
             End If
         Else
