@@ -20,8 +20,12 @@ Public Class frmMain
         GameView.Show()
     End Sub
 
-    Private Sub frmMain_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        CloseMap()
+    ''' <summary>
+    ''' The Game View has let its rasterizer go by now, so only the map's file is closed.
+    ''' </summary>
+    Private Sub frmMain_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed
+        If Not Map Is Nothing Then Map.Close()
+        Map = Nothing
     End Sub
 
     Private Sub mnuOpen_Activate(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuOpen.Activate

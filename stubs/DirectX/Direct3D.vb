@@ -226,11 +226,13 @@ Namespace Microsoft.DirectX.Direct3D
         Public ReadOnly Property DrawCalls As List(Of DrawCall) = New List(Of DrawCall)
         Public ReadOnly Property Texts As List(Of DrawnText) = New List(Of DrawnText)
 
+        Public ReadOnly DeviceType As DeviceType
         Public Event DeviceReset As EventHandler
         Public Event DeviceResizing As ComponentModel.CancelEventHandler
 
         Public Sub New(adapter As Integer, deviceType As DeviceType, renderWindow As Control, behaviorFlags As CreateFlags, presentationParameters As PresentParameters())
             window = renderWindow
+            Me.DeviceType = deviceType
             AddHandler window.Resize, AddressOf WindowResized
         End Sub
 
