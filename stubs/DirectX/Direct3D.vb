@@ -288,7 +288,13 @@ Namespace Microsoft.DirectX.Direct3D
                     End Using
                 Next
             End Using
+            ' Mono's Windows Forms sends its X requests from its message loop; the console draws
+            ' frames with none running, so they are sent here, and the server is waited for.
+            Dim X11 As Type = Type.GetType("System.Windows.Forms.XplatUIX11, System.Windows.Forms, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089")
+            If Not X11 Is Nothing Then XSync(CType(X11.GetField("DisplayHandle", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Static).GetValue(Nothing), IntPtr), False)
         End Sub
+
+        Private Declare Function XSync Lib "libX11" (display As IntPtr, discard As Boolean) As Integer
 
         Public Sub DrawIndexedPrimitives(primitiveType As PrimitiveType, baseVertex As Integer, minVertexIndex As Integer, numVertices As Integer, startIndex As Integer, primCount As Integer)
             DrawCalls.Add(New DrawCall With {

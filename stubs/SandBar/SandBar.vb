@@ -10,7 +10,24 @@ Namespace TD.SandBar
     Public Class MenuBar
         Inherits MenuStrip
         Public Property Guid As System.Guid
+        Private Owner As Form
+
+        ' The bar is its form's main menu, so an MDI child's bar merges into its parent's.
         Public Property OwnerForm As Form
+            Get
+                Return Owner
+            End Get
+            Set(value As Form)
+                Owner = value
+                value.MainMenuStrip = Me
+            End Set
+        End Property
+
+        ' A bar whose items have merged into its MDI parent's is hidden.
+        Protected Overrides Sub OnLayout(e As LayoutEventArgs)
+            MyBase.OnLayout(e)
+            Visible = Items.Count > 0
+        End Sub
     End Class
 
     Public MustInherit Class ToolbarItemBase
