@@ -4,13 +4,7 @@ Imports Microsoft.DirectX
 ''' The camera, the console's commands and its messages.
 ''' </summary>
 Public Class ConsoleTests
-    Implements IDisposable
-
-    Private Main As frmMain
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If Not Main Is Nothing Then Main.CloseMap() : Main.Close()
-    End Sub
+    Inherits WindowTests
 
     <Fact>
     Public Sub MoveGoesEachWayByAmountTimesSpeed()

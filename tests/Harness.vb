@@ -44,3 +44,15 @@ Public Module Harness
     End Function
 
 End Module
+
+''' <summary>Tests that start the main window, which each closes again with its map.</summary>
+Public MustInherit Class WindowTests
+    Implements IDisposable
+
+    Protected Main As frmMain
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not Main Is Nothing Then Main.CloseMap() : Main.Close()
+    End Sub
+
+End Class

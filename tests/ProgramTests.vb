@@ -4,13 +4,7 @@ Imports [Shared]
 ''' The main window: the start, File > Open and Close, the object tree and edits to placed objects.
 ''' </summary>
 Public Class ProgramTests
-    Implements IDisposable
-
-    Private Main As frmMain
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If Not Main Is Nothing Then Main.CloseMap() : Main.Close()
-    End Sub
+    Inherits WindowTests
 
     <Fact>
     Public Sub TheStartShowsTheGameViewAsAnMdiChild()

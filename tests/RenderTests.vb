@@ -6,13 +6,7 @@ Imports FillModes = Microsoft.DirectX.Direct3D.FillMode
 ''' mode, models at each level of detail, the sky, and the device's reset and resize.
 ''' </summary>
 Public Class RenderTests
-    Implements IDisposable
-
-    Private Main As frmMain
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If Not Main Is Nothing Then Main.CloseMap() : Main.Close()
-    End Sub
+    Inherits WindowTests
 
     Private ReadOnly Property Bsp() As BinaryStatePartition
         Get

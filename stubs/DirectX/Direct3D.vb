@@ -116,12 +116,13 @@ Namespace Microsoft.DirectX.Direct3D
         End Sub
     End Class
 
-    Public Class VertexBuffer
+    ' A buffer holds the array that Lock returns; a Default-pool one raises Created on each reset.
+    Public MustInherit Class Resource
         Private ReadOnly data As Array
         Public Event Created As EventHandler
 
-        Public Sub New(vertexType As Type, numVerts As Integer, device As Device, usage As Usage, vertexFormat As VertexFormats, pool As Pool)
-            data = Array.CreateInstance(vertexType, numVerts)
+        Protected Sub New(elementType As Type, count As Integer, device As Device, pool As Pool)
+            data = Array.CreateInstance(elementType, count)
             If pool = Pool.Default Then device.DefaultPoolBuffers.Add(AddressOf RaiseCreated)
         End Sub
         Public Function Lock(offsetToLock As Integer, flags As LockFlags) As Array
@@ -134,21 +135,17 @@ Namespace Microsoft.DirectX.Direct3D
         End Sub
     End Class
 
-    Public Class IndexBuffer
-        Private ReadOnly data As Array
-        Public Event Created As EventHandler
+    Public Class VertexBuffer
+        Inherits Resource
+        Public Sub New(vertexType As Type, numVerts As Integer, device As Device, usage As Usage, vertexFormat As VertexFormats, pool As Pool)
+            MyBase.New(vertexType, numVerts, device, pool)
+        End Sub
+    End Class
 
+    Public Class IndexBuffer
+        Inherits Resource
         Public Sub New(indexType As Type, numIndices As Integer, device As Device, usage As Usage, pool As Pool)
-            data = Array.CreateInstance(indexType, numIndices)
-            If pool = Pool.Default Then device.DefaultPoolBuffers.Add(AddressOf RaiseCreated)
-        End Sub
-        Public Function Lock(offsetToLock As Integer, flags As LockFlags) As Array
-            Return data
-        End Function
-        Public Sub Unlock()
-        End Sub
-        Friend Sub RaiseCreated()
-            RaiseEvent Created(Me, EventArgs.Empty)
+            MyBase.New(indexType, numIndices, device, pool)
         End Sub
     End Class
 
