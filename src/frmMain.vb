@@ -15,6 +15,10 @@ Public Class frmMain
         ' The rasterizer reads bspMain and GameView on every frame, so both are set before the
         ' Game View is shown.
         bspMain = Me
+        ShowGameView()
+    End Sub
+
+    Private Sub ShowGameView()
         GameView = New frmRender
         GameView.MdiParent = Me
         GameView.Show()
@@ -42,14 +46,16 @@ Public Class frmMain
 
     Private Sub mnuClose_Activate(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuClose.Activate
         CloseMap()
-        GameView.Rasterizer.Render()
+        If Not GameView.Rasterizer Is Nothing Then GameView.Rasterizer.Render()
     End Sub
 
     ''' <summary>
-    ''' A map that the code refuses is closed again and its exception passed on.
+    ''' A map that the code refuses is closed again and its exception passed on. A Game View
+    ''' that has been closed (its Rasterizer is Nothing then) is shown again first.
     ''' </summary>
     Public Sub OpenMap(ByVal FileName As String)
         CloseMap()
+        If GameView.Rasterizer Is Nothing Then ShowGameView()
         Map = New HaloMapStruct(FileName)
         Try
             GameView.Rasterizer.MapOpened(Map)
@@ -61,12 +67,17 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Closing the map's file makes the edits written through Map.BW reach the disk.
+    ''' Closing the map's file makes the edits written through Map.BW reach the disk. With the
+    ''' Game View closed, the tag cache alone is started over.
     ''' </summary>
     Public Sub CloseMap()
         If Map Is Nothing Then Exit Sub
-        GameView.Rasterizer.MapClosed()
-        GameView.Rasterizer.Model = Nothing
+        If GameView.Rasterizer Is Nothing Then
+            Tags.StartOver()
+        Else
+            GameView.Rasterizer.MapClosed()
+            GameView.Rasterizer.Model = Nothing
+        End If
         trvHierarchy.Nodes.Clear()
         Map.Close()
         Map = Nothing
@@ -76,7 +87,7 @@ Public Class frmMain
     ''' A placed object with a model becomes the Game View's model.
     ''' </summary>
     Private Sub trvHierarchy_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles trvHierarchy.AfterSelect
-        If Not TypeOf e.Node.Tag Is Tags.Scnr.HierarchyItem Then Exit Sub
+        If GameView.Rasterizer Is Nothing OrElse Not TypeOf e.Node.Tag Is Tags.Scnr.HierarchyItem Then Exit Sub
         Dim Placed As Tags.Obje = TryCast(CType(e.Node.Tag, Tags.Scnr.HierarchyItem).Tag, Tags.Obje)
         If Not Placed Is Nothing AndAlso Not Placed.Properties Is Nothing AndAlso Not Placed.Properties.Model Is Nothing Then
             GameView.Rasterizer.Model = Placed.Properties.Model.Mesh

@@ -64,6 +64,23 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
+    Public Sub TheMainWindowGoesOnOnceTheGameViewIsClosed()
+        Main = Start(NewMap())
+        Dim Closed As frmRender = Main.GameView
+        Dim Rock As Tags.Obje = CType(nodScenery.Nodes(0).Tag, Tags.Scnr.HierarchyItem).Tag
+        Closed.Close()
+        Main.trvHierarchy.SelectedNode = nodScenery.Nodes(0)
+        Main.CloseMap()
+        Assert.Equal(0, Main.trvHierarchy.Nodes.Count)
+        Assert.Null(Map)
+        Main.OpenMap(NewMap())
+        Assert.NotSame(Closed, Main.GameView)
+        Assert.True(Main.GameView.Visible)
+        Assert.Equal({"rock_a"}, Main.GameView.Rasterizer.Scenario.ObjectNames)
+        Assert.NotSame(Rock, CType(nodScenery.Nodes(0).Tag, Tags.Scnr.HierarchyItem).Tag)
+    End Sub
+
+    <Fact>
     Public Sub EditsToPlacedObjectsAreWrittenBackToTheirBytes()
         Dim File As String = NewMap()
         Main = Start(File)

@@ -289,7 +289,14 @@ Namespace Microsoft.DirectX.Direct3D
             ' frames with none running, so they are sent here, and the server is waited for.
             Dim X11 As Type = Type.GetType("System.Windows.Forms.XplatUIX11, System.Windows.Forms, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089")
             If Not X11 Is Nothing Then XSync(CType(X11.GetField("DisplayHandle", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Static).GetValue(Nothing), IntPtr), False)
+            ' As a device that waits for the display's refresh, Present returns no sooner than
+            ' 1/60 s after the previous one returned.
+            Dim wait As Integer = CInt(Math.Ceiling(1000 / 60 - sincePresent.Elapsed.TotalMilliseconds))
+            If wait > 0 Then Threading.Thread.Sleep(wait)
+            sincePresent.Restart()
         End Sub
+
+        Private ReadOnly sincePresent As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
 
         Private Declare Function XSync Lib "libX11" (display As IntPtr, discard As Boolean) As Integer
 

@@ -28,6 +28,12 @@ Namespace TD.SandBar
             MyBase.OnLayout(e)
             Visible = Items.Count > 0
         End Sub
+
+        ' As on Windows' own menu bars, a mnemonic letter opens a menu only while Alt is held.
+        Protected Overrides Function ProcessMnemonic(charCode As Char) As Boolean
+            If (ModifierKeys And Keys.Alt) = 0 Then Return False
+            Return MyBase.ProcessMnemonic(charCode)
+        End Function
     End Class
 
     Public MustInherit Class ToolbarItemBase
