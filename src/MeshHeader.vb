@@ -180,7 +180,7 @@ Public Structure MeshHeader
                     Device.RenderState.FillMode = Microsoft.DirectX.Direct3D.FillMode.WireFrame
                     Device.Indices = Me.IndexBuffer
                     Device.SetStreamSource(0, Me.VertexBuffer, 0)
-                    Device.VertexFormat = Microsoft.DirectX.Direct3D.CustomVertex.PositionColored.Format
+                    Device.VertexFormat = Microsoft.DirectX.Direct3D.CustomVertex.PositionTextured.Format
                     Device.DrawIndexedPrimitives(Microsoft.DirectX.Direct3D.PrimitiveType.TriangleList, 0, 0, Me.Vertices.Length, 0, Me.Indices.Length / 3)
                 End If
             End If

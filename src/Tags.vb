@@ -240,7 +240,8 @@ Public Module Tags
 
             ''' <summary>
             ''' The field order must mirror the read layout. Only Object items own an index and name
-            ''' to write. Other classes write X, Y, Z and one Direction value, four floats in all.
+            ''' to write. Euler locations write X, Y, Z and three angles, Radian ones X, Y, Z and one
+            ''' Direction value.
             ''' </summary>
             Sub Write()
                 If [Class] = ItemClass.Object Then
@@ -252,7 +253,7 @@ Public Module Tags
                 Map.BW.Write(Location.X)
                 Map.BW.Write(Location.Y)
                 Map.BW.Write(Location.Z)
-                If [Class] = ItemClass.Object Then
+                If Location.Type = Euler.ItemType.Euler Then
                     Map.BW.Write(Location.Yaw)
                     Map.BW.Write(Location.Pitch)
                     Map.BW.Write(Location.Roll)
@@ -507,9 +508,8 @@ Public Module Tags
                 ' apply to them.
                 If Collections(i).Location.Type = Euler.ItemType.Euler Then Device.Transform.World = Matrix.Multiply(Matrix.RotationYawPitchRoll(Collections(i).Location.Pitch, Collections(i).Location.Roll, Collections(i).Location.Yaw), Matrix.Translation(Collections(i).Location.X, Collections(i).Location.Y, Collections(i).Location.Z))
                 If Collections(i).Location.Type = Euler.ItemType.Radian Then Device.Transform.World = Matrix.Multiply(Matrix.RotationZ(Collections(i).Location.Direction), Matrix.Translation(Collections(i).Location.X, Collections(i).Location.Y, Collections(i).Location.Z))
-                ' Collection(0) uses Itmc's default property, so only the first permutation is
-                ' drawn.
-                If Not IsNothing(Collections(i).Collection) Then Collections(i).Collection(0).Render()
+                ' Itmc.Render draws the first permutation alone.
+                If Not IsNothing(Collections(i).Collection) Then Collections(i).Collection.Render()
             Next
         End Sub
 
@@ -638,7 +638,7 @@ Public Module Tags
         End Sub
 
         Public Sub Render()
-            Model.Render()
+            If Not IsNothing(Model) Then Model.Render()
         End Sub
     End Class
 
@@ -728,7 +728,7 @@ Public Module Tags
         End Sub
 
         Public Sub Render(Optional ByVal PermutationIndex As Integer = 0)
-            Objects(PermutationIndex).Object.Render()
+            If PermutationIndex < Objects.Length AndAlso Not IsNothing(Objects(PermutationIndex).Object) Then Objects(PermutationIndex).Object.Render()
         End Sub
 
         Default Public Property Items(ByVal Index As Integer) As Obje

@@ -239,6 +239,12 @@ Public Class XapienRasterizer
                         Device.EndScene()
                         Device.Present()
                         Exit While
+                    ' Grave closes the console and discards the command.
+                    Case Microsoft.DirectX.DirectInput.Key.Grave
+                        a = True
+                        Device.EndScene()
+                        Device.Present()
+                        Exit While
                     Case Microsoft.DirectX.DirectInput.Key.LeftShift, Microsoft.DirectX.DirectInput.Key.RightShift
                         'shift keys add nothing to the command.
                     Case Else
@@ -298,9 +304,9 @@ Public Class XapienRasterizer
                 Try
                     Dim Indicator As String = Split(Command, " ")(1)
                     If Indicator = "TRUE" Then
-                        FillMode = RenderMode.Shaded
-                    ElseIf Indicator = "FALSE" Then
                         FillMode = RenderMode.Textured
+                    ElseIf Indicator = "FALSE" Then
+                        FillMode = RenderMode.Shaded
                     End If
                 Catch E As Exception
                     ConsoleMessage("###ERROR: " + E.Message)

@@ -97,7 +97,7 @@ Public Class frmRender
         SoundD.Dispose()
         SoundD = Nothing
 
-        VideoD.Dispose()
+        If Not VideoD Is Nothing Then VideoD.Dispose()
         VideoD = Nothing
     End Sub
 
@@ -144,7 +144,7 @@ Public Class frmRender
     End Sub
 
     Private Sub frmRender_MouseMove(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseMove
-        If e.Button = MouseButtons.Middle Or e.Button = MouseButtons.Left And e.Button = MouseButtons.Right Then
+        If e.Button = MouseButtons.Middle Or e.Button = (MouseButtons.Left Or MouseButtons.Right) Then
             If Rasterizer Is Nothing = False Then
                 Dim temp As New Verts
                 temp.X = e.X

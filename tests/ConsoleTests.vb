@@ -43,7 +43,6 @@ Public Class ConsoleTests
         Main = Start(NewMap())
         Dim Modes As New Dictionary(Of String, XapienRasterizer.RenderMode) From {
             {"RASTERIZER_WIREFRAME", XapienRasterizer.RenderMode.WireFrame},
-            {"RASTERIZER_ENVIRONMENT_DIFFUSE_TEXTURES", XapienRasterizer.RenderMode.Shaded},
             {"RASTERIZER_VERTEX", XapienRasterizer.RenderMode.Point},
             {"DEBUG_STRUCTURE", XapienRasterizer.RenderMode.TexturedMesh},
             {"RASTERIZER_SHADED", XapienRasterizer.RenderMode.Shaded},
@@ -61,8 +60,26 @@ Public Class ConsoleTests
             Type(Main, Command.Key)
             Assert.StartsWith("###ERROR: ", Message(Main))
         Next
+        ' Diffuse textures go off with FALSE.
+        Type(Main, "RASTERIZER_ENVIRONMENT_DIFFUSE_TEXTURES FALSE")
+        Frame(Main)
+        Assert.Equal(XapienRasterizer.RenderMode.Shaded, Globals.FillMode)
+        Type(Main, "RASTERIZER_ENVIRONMENT_DIFFUSE_TEXTURES TRUE")
+        Frame(Main)
+        Assert.Equal(XapienRasterizer.RenderMode.Textured, Globals.FillMode)
         Type(Main, "FLY AWAY")
         Assert.Equal("Requested function FLY cannot be executed at this time.", Message(Main))
+    End Sub
+
+    <Fact>
+    Public Sub DraggingWithTheMiddleOrBothButtonsSetsWhereTheCameraLooks()
+        Main = Start()
+        Dim Seen As New List(Of Single)
+        For Each Drag As MouseButtons In {MouseButtons.Left, MouseButtons.Middle, MouseButtons.Right, MouseButtons.Left Or MouseButtons.Right}
+            GetType(Control).GetMethod("OnMouseMove", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Main.GameView, {New MouseEventArgs(Drag, 0, Seen.Count + 1, 7, 0)})
+            Seen.Add(Main.GameView.Rasterizer.LookPosition.X)
+        Next
+        Assert.Equal({0.0F, 2.0F, 2.0F, 4.0F}, Seen)
     End Sub
 
     <Fact>

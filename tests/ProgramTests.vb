@@ -92,7 +92,7 @@ Public Class ProgramTests
         Rock.Write()
         Dim Guns As Tags.Scnr.HierarchyItem = nodCollections.Nodes(0).Tag
         Guns.Location.Z = 13
-        Guns.Location.Direction = 14
+        Guns.Location.Roll = 14
         Guns.Write()
         ' SetLocations changes the copy that the tree is built from, for placed types alone.
         Scenario.SetLocations(Rock)
@@ -116,7 +116,7 @@ Public Class ProgramTests
             Written.BR.BaseStream.Position = Rock.Location.PositioningOffset
             Assert.Equal({11.0F, 2.0F, 3.0F, 0.1F, 0.2F, 12.0F}, Enumerable.Range(0, 6).Select(Function(i) Written.BR.ReadSingle).ToArray)
             Written.BR.BaseStream.Position = Guns.Location.PositioningOffset
-            Assert.Equal({7.0F, 8.0F, 13.0F, 14.0F, 0.5F}, Enumerable.Range(0, 5).Select(Function(i) Written.BR.ReadSingle).ToArray)
+            Assert.Equal({7.0F, 8.0F, 13.0F, 0.4F, 0.5F, 14.0F}, Enumerable.Range(0, 6).Select(Function(i) Written.BR.ReadSingle).ToArray)
             Written.BR.BaseStream.Position = Written.Tags(MapBuilder.Itmc).MetaOffset + 4
             Written.BR.BaseStream.Position = Written.BR.ReadInt32 - Written.MapMagic + 8
             Assert.Equal(MapBuilder.ID(MapBuilder.Scen), Written.BR.ReadInt32)

@@ -63,7 +63,7 @@ Public Class RenderTests
             Assert.Equal({FillModes.Solid, FillModes.Solid, FillModes.WireFrame, FillModes.Solid, FillModes.WireFrame}, Calls.Select(Function(c) c.FillMode).ToArray)
             Assert.Equal({Command = "DEBUG_STRUCTURE", False}, {Not Calls(0).Texture Is Nothing, Not Calls(2).Texture Is Nothing})
             Assert.Equal({2, 1}, {Calls(2).PrimitiveCount, Calls(4).PrimitiveCount})
-            Assert.Equal(CustomVertex.PositionColored.Format, Calls(2).VertexFormat)
+            Assert.Equal(CustomVertex.PositionTextured.Format, Calls(2).VertexFormat)
         Next
     End Sub
 
@@ -130,6 +130,18 @@ Public Class RenderTests
         Dim Drawn As List(Of DrawCall) = Frame(Main)
         Assert.Equal(3, DrawsOf(Drawn, Bsp.Meshes).Count)
         Assert.All(Drawn, Sub(c) Assert.False(c.FogEnable))
+    End Sub
+
+    <Fact>
+    Public Sub ACollectionWhoseObjectIsMissingIsPassedOver()
+        Dim File As String = NewMap()
+        Dim Edited As New [Shared].HaloMapStruct(File)
+        Edited.BR.BaseStream.Position = Edited.Tags(MapBuilder.Itmc).MetaOffset + 4
+        Edited.BW.BaseStream.Position = Edited.BR.ReadInt32 - Edited.MapMagic + 8
+        Edited.BW.Write(-1)
+        Edited.Close()
+        Main = Start(File)
+        Assert.Equal(3, DrawsOf(Frame(Main), Bsp.Meshes).Count)
     End Sub
 
     <Fact>
