@@ -234,14 +234,9 @@ Public Class XapienRasterizer
                     Case Microsoft.DirectX.DirectInput.Key.Period : Command += "."
                     Case Microsoft.DirectX.DirectInput.Key.Comma : Command += ","
                     ' This ends and presents the open scene itself, because Exit While skips the
-                    ' EndScene and Present at the bottom of the loop.
-                    Case Microsoft.DirectX.DirectInput.Key.Return
-                        Device.EndScene()
-                        Device.Present()
-                        Exit While
-                    ' Grave closes the console and discards the command.
-                    Case Microsoft.DirectX.DirectInput.Key.Grave
-                        a = True
+                    ' EndScene and Present at the bottom of the loop. Grave discards the command.
+                    Case Microsoft.DirectX.DirectInput.Key.Return, Microsoft.DirectX.DirectInput.Key.Grave
+                        a = (PressedKey = Key.Grave)
                         Device.EndScene()
                         Device.Present()
                         Exit While
