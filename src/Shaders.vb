@@ -53,7 +53,7 @@ Public Module Shaders
                 Value = Globals.Map.BR.ReadInt32
             End If
         End If
-        Return Globals.Map.LocateByID(CInt(Value))
+        Return Globals.Map.LocateByID(Value)
     End Function
 
     Public Function FindDetailA(ByVal Tag As Integer) As Integer
@@ -73,7 +73,7 @@ Public Module Shaders
             If Value = -1 Then
                 Return -1
             Else
-                Return Globals.Map.LocateByID(CInt(Value))
+                Return Globals.Map.LocateByID(Value)
             End If
         End If
     End Function
@@ -94,7 +94,7 @@ Public Module Shaders
             If Value = -1 Then
                 Return -1
             Else
-                Return Globals.Map.LocateByID(CInt(Value))
+                Return Globals.Map.LocateByID(Value)
             End If
         End If
     End Function

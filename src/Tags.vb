@@ -15,7 +15,6 @@ Public Module Tags
     ''' </summary>
     Public Sub StartOver()
         TagsLoaded = Nothing
-        Erase TagsLoaded
     End Sub
 
     Private Sub AddTag(ByRef Tag As Tag)
@@ -27,7 +26,7 @@ Public Module Tags
         End If
         TagsLoaded(TagsLoaded.Length - 1).Tag = Tag
         ' The cache key is the tag's own index, the same value NewTag was called with.
-        TagsLoaded(TagsLoaded.Length - 1).Number = Tag.J
+        TagsLoaded(TagsLoaded.Length - 1).Number = Tag.TagIndex
     End Sub
 
     Private Function NewTag(ByVal nTag As Integer, ByVal TagType As Type) As Tag
@@ -300,7 +299,7 @@ Public Module Tags
         Private Collections() As ScenarioCollection
 
         Public Overloads Sub Render(ByVal BspIndex As Integer, Optional ByVal SkyIndex As Integer = 0)
-            Dim tX As Matrix = Device.Transform.World
+            Dim SavedWorld As Matrix = Device.Transform.World
             RenderItem(Machines, Device)
             RenderItem(Scenery, Device)
             RenderItem(Controls, Device)
@@ -313,7 +312,7 @@ Public Module Tags
             RenderCollections()
             ' Each RenderItem call leaves the last object's matrix in World. Restoring the saved
             ' matrix means the BSP is drawn with the caller's transform.
-            Device.Transform.World = tX
+            Device.Transform.World = SavedWorld
             If Not IsNothing(Structures) Then Structures(BspIndex).Render()
         End Sub
 
@@ -353,7 +352,7 @@ Public Module Tags
         Public Sub SetLocations(ByRef h As HierarchyItem)
             ' h.Tag must not be Nothing. Types not listed here, including item collections, are
             ' ignored.
-            Select Case Map.Tags(h.Tag.J).TagType
+            Select Case Map.Tags(h.Tag.TagIndex).TagType
                 Case "scen"
                     ' ParentIndex is the item's slot in the Objects array it was built from in
                     ' FillNode. This updates only the in-memory copy; the file changes through
@@ -407,7 +406,7 @@ Public Module Tags
                     ' The prefix is the palette index, not the combo position: with palette [A,
                     ' Nothing, B] the entries read "0. A" and "2. B". The text after the last
                     ' backslash is used, and a name without one is shown whole.
-                    cmb.Items.Add(i.ToString & ". " & Map.Tags(Items.Types(i).J).Filename.Substring(Map.Tags(Items.Types(i).J).Filename.LastIndexOf("\") + 1))
+                    cmb.Items.Add(i.ToString & ". " & Map.Tags(Items.Types(i).TagIndex).Filename.Substring(Map.Tags(Items.Types(i).TagIndex).Filename.LastIndexOf("\") + 1))
                 End If
             Next
         End Sub
@@ -429,7 +428,7 @@ Public Module Tags
                             tNode.Text = " Null"
                         Else
                             I_Item.Tag = Items.Types(Items.Objects(i).Index)
-                            tNode.Text = " " & Map.Tags(Items.Types(Items.Objects(i).Index).J).Filename.Substring(Map.Tags(Items.Types(Items.Objects(i).Index).J).Filename.LastIndexOf("\") + 1)
+                            tNode.Text = " " & Map.Tags(Items.Types(Items.Objects(i).Index).TagIndex).Filename.Substring(Map.Tags(Items.Types(Items.Objects(i).Index).TagIndex).Filename.LastIndexOf("\") + 1)
                         End If
                     Else
                         I_Item.Tag = Nothing
@@ -444,7 +443,7 @@ Public Module Tags
                             tNode.Text = ObjectNames(Items.Objects(i).Name) & " Null"
                         Else
                             I_Item.Tag = Items.Types(Items.Objects(i).Index)
-                            tNode.Text = ObjectNames(Items.Objects(i).Name) & " " & Map.Tags(Items.Types(Items.Objects(i).Index).J).Filename.Substring(Map.Tags(Items.Types(Items.Objects(i).Index).J).Filename.LastIndexOf("\") + 1)
+                            tNode.Text = ObjectNames(Items.Objects(i).Name) & " " & Map.Tags(Items.Types(Items.Objects(i).Index).TagIndex).Filename.Substring(Map.Tags(Items.Types(Items.Objects(i).Index).TagIndex).Filename.LastIndexOf("\") + 1)
                         End If
                     Else
                         I_Item.Tag = Nothing
@@ -469,7 +468,7 @@ Public Module Tags
                     tNode.Text = "Null"
                 Else
                     I_Item.Tag = Items(i).Collection
-                    tNode.Text = Map.Tags(Items(i).Collection.J).Filename.Substring(Map.Tags(Items(i).Collection.J).Filename.LastIndexOf("\") + 1)
+                    tNode.Text = Map.Tags(Items(i).Collection.TagIndex).Filename.Substring(Map.Tags(Items(i).Collection.TagIndex).Filename.LastIndexOf("\") + 1)
                 End If
                 tNode.Tag = I_Item
                 Node.Nodes.Add(tNode)
@@ -514,7 +513,7 @@ Public Module Tags
         End Sub
 
         Public Sub New(ByVal iTag As Integer, ByRef Device As Device)
-            j = iTag
+            TagIndex = iTag
             ' Device is set first because the Mode and Sbsp constructors build their meshes on it.
             Globals.Device = Device
             ' Get type palettes
@@ -556,7 +555,7 @@ Public Module Tags
             Dim r0 As New HaloMapStruct.Reflexive
             r0.Location = 72
             r0.Size = 36
-            Map.BR.BaseStream.Seek(Map.Tags(j).MetaOffset + r0.Location, IO.SeekOrigin.Begin)
+            Map.BR.BaseStream.Seek(Map.Tags(TagIndex).MetaOffset + r0.Location, IO.SeekOrigin.Begin)
             r0.Count = Map.BR.ReadInt32
             r0.Offset = Map.BR.ReadInt32 - Map.MapMagic
             r0.Count = CheckedCount(Map.BR.BaseStream, r0.Count, r0.Offset, r0.Size)
@@ -578,7 +577,7 @@ Public Module Tags
             Dim r As New HaloMapStruct.Reflexive
             r.Location = 288
             r.Size = 144
-            Map.BR.BaseStream.Seek(Map.Tags(j).MetaOffset + r.Location, IO.SeekOrigin.Begin)
+            Map.BR.BaseStream.Seek(Map.Tags(TagIndex).MetaOffset + r.Location, IO.SeekOrigin.Begin)
             r.Count = Map.BR.ReadInt32
             r.Offset = Map.BR.ReadInt32 - Map.MapMagic
             r.Count = CheckedCount(Map.BR.BaseStream, r.Count, r.Offset, r.Size)
@@ -602,17 +601,17 @@ Public Module Tags
         Public BoundingOffsetZ As Single
 
         Public Sub New(ByVal iTag As Integer)
-            j = iTag
-            If j < 0 Then Exit Sub
+            TagIndex = iTag
+            If TagIndex < 0 Then Exit Sub
             ' The bounding radius and offset start at +4, and the hlmt ID is at +56. With a
             ' negative index the fields stay zero and Properties stays Nothing.
-            Map.BR.BaseStream.Seek(Map.Tags(j).MetaOffset + 4, IO.SeekOrigin.Begin)
+            Map.BR.BaseStream.Seek(Map.Tags(TagIndex).MetaOffset + 4, IO.SeekOrigin.Begin)
             BoundingRadius = Map.BR.ReadSingle()
             BoundingOffsetX = Map.BR.ReadSingle()
             BoundingOffsetY = Map.BR.ReadSingle()
             BoundingOffsetZ = Map.BR.ReadSingle()
 
-            Map.BR.BaseStream.Seek(Map.Tags(j).MetaOffset + 56, IO.SeekOrigin.Begin)
+            Map.BR.BaseStream.Seek(Map.Tags(TagIndex).MetaOffset + 56, IO.SeekOrigin.Begin)
             Dim PropertiesTag As Integer = Map.LocateByID(Map.BR.ReadInt32)
             If PropertiesTag >= 0 Then Properties = NewTag(PropertiesTag, GetType(Hlmt))
         End Sub
@@ -628,8 +627,8 @@ Public Module Tags
         Public Model As [Mode]
 
         Public Sub New(ByRef iTag As Integer)
-            j = iTag
-            If j >= 0 Then
+            TagIndex = iTag
+            If TagIndex >= 0 Then
                 ' The model ID sits at +4 of the meta.
                 Map.BR.BaseStream.Seek(Map.Tags(iTag).MetaOffset + 4, IO.SeekOrigin.Begin)
                 Dim ModeTag As Integer = Map.LocateByID(Map.BR.ReadInt32())
@@ -647,9 +646,9 @@ Public Module Tags
 
         Public Mesh As [Model]
         Public Sub New(ByVal iTag As Integer)
-            j = iTag
-            If j >= 0 Then
-                Mesh = New [Model](j)
+            TagIndex = iTag
+            If TagIndex >= 0 Then
+                Mesh = New [Model](TagIndex)
                 ' Meshes not marked Local are neither set up nor drawn.
                 If Mesh.Local Then Mesh.InitDX(Device)
             End If
@@ -665,8 +664,8 @@ Public Module Tags
         Public Model As [Mode]
 
         Public Sub New(ByRef iTag As Integer)
-            j = iTag
-            If j >= 0 Then
+            TagIndex = iTag
+            If TagIndex >= 0 Then
                 Map.BR.BaseStream.Seek(Map.Tags(iTag).MetaOffset + 4, IO.SeekOrigin.Begin)
                 Dim ModeTag As Integer = Map.LocateByID(Map.BR.ReadInt32())
                 If ModeTag >= 0 Then [Model] = NewTag(ModeTag, GetType(Mode))
@@ -683,8 +682,8 @@ Public Module Tags
 
         Public Mesh As BinaryStatePartition
         Public Sub New(ByVal iTag As Integer)
-            j = iTag
-            Mesh = New BinaryStatePartition(j, Device)
+            TagIndex = iTag
+            Mesh = New BinaryStatePartition(TagIndex, Device)
         End Sub
 
         Public Sub Render()
@@ -706,9 +705,9 @@ Public Module Tags
         Private Objects() As Permutation
         Public Sub New(ByVal iTag As Integer)
             Dim rep As New HaloMapStruct.Reflexive
-            j = iTag
+            TagIndex = iTag
             rep.Size = 16
-            Map.BR.BaseStream.Seek(Map.Tags(j).MetaOffset, IO.SeekOrigin.Begin)
+            Map.BR.BaseStream.Seek(Map.Tags(TagIndex).MetaOffset, IO.SeekOrigin.Begin)
             rep.Count = Map.BR.ReadInt32
             rep.Offset = Map.BR.ReadInt32 - Map.MapMagic
             SpawnTime = Map.BR.ReadSingle
@@ -740,13 +739,13 @@ Public Module Tags
                 ' The ID is written at +8, where the constructor read it. Only this Itmc's slot
                 ' changes; other holders of the old Obje keep it.
                 Map.BW.BaseStream.Seek(Objects(Index).Offset + 8, IO.SeekOrigin.Begin)
-                Map.BW.Write(CInt(Map.Tags(value.J).Identifier))
+                Map.BW.Write(Map.Tags(value.TagIndex).Identifier)
             End Set
         End Property
     End Class
 
     Public MustInherit Class Tag
-        Public j As Integer
+        Public TagIndex As Integer
     End Class
 
 End Module
