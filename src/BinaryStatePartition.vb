@@ -45,7 +45,7 @@ Public Class BinaryStatePartition
         BR.BaseStream.Position = DataOffset
 
         Dim BinaryFile As IO.FileStream = New IO.FileStream(Map.MapFile, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
-        Dim MapFile As IO.FileStream = New IO.FileStream(Map.MapDir & "\" & "mainmenu.map", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+        Dim MapFileMM As IO.FileStream = New IO.FileStream(Map.MapDir & "\" & "mainmenu.map", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
         Dim MapFileSPS As IO.FileStream = New IO.FileStream(Map.MapDir & "\" & "single_player_shared.map", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
         Dim MapFileS As IO.FileStream = New IO.FileStream(Map.MapDir & "\" & "shared.map", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
         Dim SearchingDone As Boolean = False
@@ -59,11 +59,7 @@ Public Class BinaryStatePartition
             Shaders(ShaderIndex).Name = Map.Tags(ShaderTagNum).Filename
 
             For S As Integer = 0 To ShaderIndex - 1
-                Dim Match As Boolean = False
                 If Shaders(S).Name = Shaders(ShaderIndex).Name Then
-                    Match = True
-                End If
-                If Match Then
                     SearchingDone = True
                     For T As Integer = 0 To MeshCount - 1
                         If Meshes(T).InfoBlockCount > 0 Then
@@ -83,7 +79,7 @@ Public Class BinaryStatePartition
                 If Not BitmapIndex = -1 Then
                     If Map.Tags(BitmapIndex).TagType = "bitm" Then
                         Dim BTM As HaloBitmap = New HaloBitmap(Device)
-                        BTM.Load(BitmapIndex, BinaryFile, MapFile, MapFileSPS, MapFileS)
+                        BTM.Load(BitmapIndex, BinaryFile, MapFileMM, MapFileSPS, MapFileS)
                         Me.Shaders(ShaderIndex).Texture = BTM.Texture3D
                         BTM = Nothing
                     End If
@@ -94,7 +90,7 @@ Public Class BinaryStatePartition
                 If Not BitmapIndex = -1 Then
                     If Map.Tags(BitmapIndex).TagType = "bitm" Then
                         Dim BTM As HaloBitmap = New HaloBitmap(Device)
-                        BTM.Load(BitmapIndex, BinaryFile, MapFile, MapFileSPS, MapFileS)
+                        BTM.Load(BitmapIndex, BinaryFile, MapFileMM, MapFileSPS, MapFileS)
                         Me.Shaders(ShaderIndex).DetailA = BTM.Texture3D
                         BTM = Nothing
                     End If
@@ -105,7 +101,7 @@ Public Class BinaryStatePartition
                 If Not BitmapIndex = -1 Then
                     If Map.Tags(BitmapIndex).TagType = "bitm" Then
                         Dim BTM As HaloBitmap = New HaloBitmap(Device)
-                        BTM.Load(BitmapIndex, BinaryFile, MapFile, MapFileSPS, MapFileS)
+                        BTM.Load(BitmapIndex, BinaryFile, MapFileMM, MapFileSPS, MapFileS)
                         Me.Shaders(ShaderIndex).DetailB = BTM.Texture3D
                         BTM = Nothing
                     End If
@@ -123,8 +119,8 @@ Public Class BinaryStatePartition
         MapFileS = Nothing
         MapFileSPS.Close()
         MapFileSPS = Nothing
-        MapFile.Close()
-        MapFile = Nothing
+        MapFileMM.Close()
+        MapFileMM = Nothing
     End Sub
 
     Public Sub Render(ByVal Device As Microsoft.DirectX.Direct3D.Device, ByVal FillMode As RenderMode)

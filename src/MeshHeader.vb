@@ -47,27 +47,25 @@ Public Structure MeshHeader
 
         Dim RawHeaderBin As IO.FileStream
         Dim RawHeaderReader As IO.BinaryReader
-        Dim rawheaderseek As Long = RawHeaderOffset
-        Dim SriptBuild As Byte
-        SriptBuild = CByte(rawheaderseek >> 30)               'pointer >> 30
-        If SriptBuild = 0 Then                                'see if shift value = 0
+        Dim SourceMap As Byte
+        SourceMap = CByte(RawHeaderOffset >> 30)              'pointer >> 30
+        If SourceMap = 0 Then                                'see if shift value = 0
             RawHeaderReader = br
-        ElseIf SriptBuild = 1 Then
+        ElseIf SourceMap = 1 Then
             RawHeaderBin = New IO.FileStream(Map.MapDir + "\" + "mainmenu.map", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
             RawHeaderReader = New IO.BinaryReader(RawHeaderBin)
-        ElseIf SriptBuild = 2 Then
+        ElseIf SourceMap = 2 Then
             RawHeaderBin = New IO.FileStream(Map.MapDir + "\" + "shared.map", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
             RawHeaderReader = New IO.BinaryReader(RawHeaderBin)
-        ElseIf SriptBuild = 3 Then
+        ElseIf SourceMap = 3 Then
             RawHeaderBin = New IO.FileStream(Map.MapDir + "\" + "single_player_shared.map", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
             RawHeaderReader = New IO.BinaryReader(RawHeaderBin)
         End If
-        Dim xShiftB As Long = CLng(SriptBuild) * CLng("&H40000000")
-        RawHeaderOffset = RawHeaderOffset - xShiftB
+        RawHeaderOffset = RawHeaderOffset - SourceMap * &H40000000L
 
         Load(RawHeaderReader)
 
-        If SriptBuild = 1 Or SriptBuild = 2 Or SriptBuild = 3 Then
+        If SourceMap = 1 Or SourceMap = 2 Or SourceMap = 3 Then
             RawHeaderReader.Close()
             RawHeaderBin.Close()
             RawHeaderReader = Nothing
@@ -84,15 +82,15 @@ Public Structure MeshHeader
                 InfoBlocks(i).Bytes = ReadBlock(br, InfoBlocks(i).Size)
             Next i
             ReDim SubMeshes(0 To (InfoBlocks(0).Bytes.Length / 72) - 1)
-            Dim stateload As New IO.BinaryReader(New IO.MemoryStream(InfoBlocks(0).Bytes))
+            Dim SubMeshReader As New IO.BinaryReader(New IO.MemoryStream(InfoBlocks(0).Bytes))
             For node As Integer = 0 To InfoBlocks(0).Bytes.Length / 72 - 1
-                stateload.BaseStream.Position = node * 72 + 4
-                SubMeshes(node).ShaderIndex = stateload.ReadInt16
-                SubMeshes(node).Indices.iStart = stateload.ReadInt16
-                SubMeshes(node).Indices.iStop = stateload.ReadInt16
+                SubMeshReader.BaseStream.Position = node * 72 + 4
+                SubMeshes(node).ShaderIndex = SubMeshReader.ReadInt16
+                SubMeshes(node).Indices.iStart = SubMeshReader.ReadInt16
+                SubMeshes(node).Indices.iStop = SubMeshReader.ReadInt16
             Next
-            stateload.Close()
-            stateload = Nothing
+            SubMeshReader.Close()
+            SubMeshReader = Nothing
         End If
         br.BaseStream.Position = RawHeaderOffset
         Raw = ReadBlock(br, RawBlockSize)
