@@ -8,28 +8,28 @@ Public Class Sky
 
         Map = iMap
         Tag = iTag
-        l = New SkyTag
+        SkyData = New SkyTag
 
         Map.BR.BaseStream.Seek(Map.Tags(Tag).MetaOffset, IO.SeekOrigin.Begin)
-        l.Read(Map.BR)
+        SkyData.Read(Map.BR)
 
     End Sub
 
-    Private l As SkyTag
+    Private SkyData As SkyTag
 
 
     Public ReadOnly Property AmbientColor() As Drawing.Color
         Get
-            Return l.AmbientColor
+            Return SkyData.AmbientColor
         End Get
     End Property
 
     Public Sub Render(ByRef VideoD As Microsoft.DirectX.Direct3D.Device)
         With VideoD.RenderState
-            .FogColor = l.FogColor
-            .FogDensity = l.FogMaxDensity
-            .FogStart = l.FogStartDistance
-            .FogEnd = l.FogOpaqueDistance
+            .FogColor = SkyData.FogColor
+            .FogDensity = SkyData.FogMaxDensity
+            .FogStart = SkyData.FogStartDistance
+            .FogEnd = SkyData.FogOpaqueDistance
             .FogTableMode = Microsoft.DirectX.Direct3D.FogMode.Linear
             .FogEnable = True
         End With

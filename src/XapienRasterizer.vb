@@ -87,7 +87,7 @@ Public Class XapienRasterizer
     End Sub
 
     Public Sub Render()
-        Static tim As Long
+        Static MessageAge As Long
         ' The console is opened before BeginScene because it runs its own Begin/End pairs and must
         ' not nest inside this frame's scene.
         If KeyboardD.GetCurrentKeyboardState()(Key.Grave) Then
@@ -124,7 +124,6 @@ Public Class XapienRasterizer
             ConsoleMessage("Camera speed is now " + Camera.Speed.ToString + "x.")
         End If
         Dim vLooking As New Vector3
-        vLooking = New Vector3
         ' The mouse X fraction f maps to an angle of 4*(2f - 0.5), which runs from -2 to 6 radians
         ' across the width. With the mouse centred, f = 0.5 gives 2 radians, so X ≈ 0.909 and Y ≈
         ' -0.416.
@@ -136,17 +135,18 @@ Public Class XapienRasterizer
         Camera.Look(vLooking)
         Device.Transform.View = Camera.View
 
-        ' tim is a Static local, so it survives between frames. A new message restarts the fade.
+        ' MessageAge is a Static local, so it survives between frames. A new message restarts the
+        ' fade.
         If NewMessage Then
-            tim = 0
+            MessageAge = 0
             NewMessage = False
         End If
-        ' Alpha is 255 - tim, so a message fades over 256 frames and is then hidden. After 100
-        ' frames the alpha is 155.
-        If tim < 256 Then
-            ConsoleFont.DrawText(Nothing, Message, 4, Parent.Height - 96, Drawing.Color.FromArgb(CInt(255 - tim), 102, 0, 255))
+        ' Alpha is 255 - MessageAge, so a message fades over 256 frames and is then hidden. After
+        ' 100 frames the alpha is 155.
+        If MessageAge < 256 Then
+            ConsoleFont.DrawText(Nothing, Message, 4, Parent.Height - 96, Drawing.Color.FromArgb(CInt(255 - MessageAge), 102, 0, 255))
         End If
-        tim += 1
+        MessageAge += 1
 
         If Not Globals.RenderModel Then
             If BspIndex >= 0 Then
@@ -198,7 +198,7 @@ Public Class XapienRasterizer
 
     Public Sub Console()
         Command = ""
-        Dim a As Boolean = False
+        Dim Discarded As Boolean = False
         ' This waits for the key that opened the console to be released; otherwise the loop below
         ' would see it held and exit at once.
         While KeyboardD.GetCurrentKeyboardState()(Key.Grave)
@@ -236,7 +236,7 @@ Public Class XapienRasterizer
                     ' This ends and presents the open scene itself, because Exit While skips the
                     ' EndScene and Present at the bottom of the loop. Grave discards the command.
                     Case Microsoft.DirectX.DirectInput.Key.Return, Microsoft.DirectX.DirectInput.Key.Grave
-                        a = (PressedKey = Key.Grave)
+                        Discarded = (PressedKey = Key.Grave)
                         Device.EndScene()
                         Device.Present()
                         Exit While
@@ -260,9 +260,9 @@ Public Class XapienRasterizer
         ' This holds until Grave is released so the next Render does not reopen the console. If
         ' the console was closed with Grave, the command is discarded; Return runs it.
         While KeyboardD.GetCurrentKeyboardState()(Key.Grave)
-            a = True
+            Discarded = True
         End While
-        If a = False Then Interpret()
+        If Discarded = False Then Interpret()
     End Sub
 
     ''' <summary>

@@ -40,7 +40,6 @@ Public Class frmRender
             End Select
         Loop While TempStr(0) <> ""
         TempStr = Nothing
-        TempStr = Nothing
         sR.Close()
         sR = Nothing
         InputD = New DirectInput.Device(SystemGuid.Keyboard)
@@ -107,7 +106,7 @@ Public Class frmRender
     ''' </summary>
     Public Sub DeviceReset(ByVal sender As Object, ByVal e As System.EventArgs)
         If Not Me.MdiParent.WindowState = FormWindowState.Minimized Then
-            Dim TempDevice As Object = CType(sender, Direct3D.Device)
+            Dim TempDevice As Direct3D.Device = CType(sender, Direct3D.Device)
             With TempDevice
                 .RenderState.CullMode = Cull.Clockwise
                 .RenderState.ZBufferEnable = True
