@@ -58,8 +58,8 @@ Public Class Model
             For p As Integer = 0 To PermutationCount - 1
                 Map.BR.BaseStream.Seek(PermutationOffset + p * 16, IO.SeekOrigin.Begin)
                 Dim NameID As Integer = Map.BR.ReadInt32
-                ReDim Details(i).Permutations(p).Sections(5)
-                For l As Integer = 0 To 5
+                ReDim Details(i).Permutations(p).Sections(LOD_Class.SuperHigh)
+                For l As Integer = 0 To LOD_Class.SuperHigh
                     Details(i).Permutations(p).Sections(l) = Map.BR.ReadInt16
                 Next
                 Details(i).Permutations(p).ScriptName = Map.GetString(NameID)
